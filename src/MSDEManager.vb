@@ -554,6 +554,7 @@ Public Class MSDEManager
             Try
                 conADOCommand = New SqlCommand
                 conADOCommand.Connection = mconADO
+                mconADO.ChangeDatabase(DatabaseName)
                 conADOCommand.CommandText = "EXEC sp_helprolemember"
                 drsList = conADOCommand.ExecuteReader()
                 While drsList.Read()
