@@ -244,8 +244,7 @@ Public Class Catalog
             Throw New SqlError(1801, "Database '" & strName & "' already exists.")
         End If
         Dim dbNew As Database = NewDatabase(strName, lstNames(0), lstFiles(0), lstNames(1), lstFiles(1))
-        WriteDatabase(dbNew, dbNew.DataFile)
-        WriteFile(dbNew.LogFile, {"MSDEServer stand-in log file"})
+        WriteFiles(dbNew)
         mdicDatabases(strName) = dbNew
     End Sub
 
@@ -279,8 +278,7 @@ Public Class Catalog
                     & dbRestore.Name & "'. Use RESTORE FILELISTONLY to list the logical file names.")
             End If
         Next
-        WriteDatabase(dbRestore, dbRestore.DataFile)
-        WriteFile(dbRestore.LogFile, {"MSDEServer stand-in log file"})
+        WriteFiles(dbRestore)
         mdicDatabases(dbRestore.Name) = dbRestore
     End Sub
 
@@ -295,13 +293,21 @@ Public Class Catalog
         dbAttach.DataFile = DataFile
         If LogFile Is Nothing Then
             dbAttach.LogFile = Path.GetDirectoryName(LocalPath(DataFile)) & "/" & dbAttach.LogName & ".ldf"
-            WriteFile(dbAttach.LogFile, {"MSDEServer stand-in log file"})
+            WriteFiles(dbAttach)
         ElseIf File.Exists(LocalPath(LogFile)) Then
             dbAttach.LogFile = LogFile
         Else
             Throw DeviceError(LogFile)
         End If
         mdicDatabases(Name) = dbAttach
+    End Sub
+
+    ''' <summary>
+    ''' The data file and a log file, which holds nothing.
+    ''' </summary>
+    Private Shared Sub WriteFiles(ByVal Source As Database)
+        WriteDatabase(Source, Source.DataFile)
+        WriteFile(Source.LogFile, {"MSDEServer stand-in log file"})
     End Sub
 
     Private Shared Sub WriteDatabase(ByVal Source As Database, ByVal FileName As String)

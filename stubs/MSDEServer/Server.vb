@@ -85,8 +85,8 @@ Public Class Session
     Private Function Login(ByVal Message() As Byte, ByVal Reply As BinaryWriter) As Boolean
         Dim strUser As String = LoginField(Message, 40)
         ' The password's bytes are each Xor &HA5 and nibble-swapped.
-        Dim intAt As Integer = BitConverter.ToUInt16(Message, 44)
-        For intAt = intAt To intAt + 2 * BitConverter.ToUInt16(Message, 46) - 1
+        Dim intStart As Integer = BitConverter.ToUInt16(Message, 44)
+        For intAt As Integer = intStart To intStart + 2 * BitConverter.ToUInt16(Message, 46) - 1
             Dim intByte As Integer = Message(intAt) Xor &HA5
             Message(intAt) = CByte(((intByte << 4) Or (intByte >> 4)) And &HFF)
         Next
