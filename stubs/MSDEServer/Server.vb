@@ -133,7 +133,6 @@ Public Class Session
             Next
             WriteDone(Reply, &H10, tblResult.Rows.Count)
         Catch ex As Exception
-            If Database <> strBefore Then WriteEnvChange(Reply, Database, strBefore)
             If TypeOf ex Is SqlError Then
                 WriteError(Reply, CType(ex, SqlError).Number, ex.Message)
             Else
