@@ -31,6 +31,7 @@ Public Class MSDEManager
             If Not (components Is Nothing) Then
                 components.Dispose()
             End If
+            If Not (mconADO Is Nothing) Then mconADO.Close()
         End If
         MyBase.Dispose(disposing)
     End Sub
@@ -163,6 +164,7 @@ Public Class MSDEManager
             mintLastErrorNumber = 0
             mstrLastErrorDescription = ""
             Try
+                If Not (mconADO Is Nothing) Then mconADO.Close()
                 mconADO = New SqlConnection
                 Dim bldConnect As New SqlConnectionStringBuilder
                 bldConnect.DataSource = Server
@@ -204,6 +206,7 @@ Public Class MSDEManager
             mintLastErrorNumber = 0
             mstrLastErrorDescription = ""
             Try
+                If Not (mconADO Is Nothing) Then mconADO.Close()
                 mconADO = New SqlConnection
                 Dim bldConnect As New SqlConnectionStringBuilder
                 bldConnect.DataSource = Server
@@ -406,6 +409,7 @@ Public Class MSDEManager
             Err.Raise(Err.Number, "MSDEManager", Err.Description)
         Finally
             'Tidyup
+            If Not (drsList Is Nothing) Then drsList.Close()
             conADOCommand = Nothing
             drsList = Nothing
         End Try
@@ -575,6 +579,7 @@ Public Class MSDEManager
                 Err.Raise(Err.Number, "MSDEManager", Err.Description)
             Finally
                 'Tidyup
+                If Not (drsList Is Nothing) Then drsList.Close()
                 conADOCommand = Nothing
                 drsList = Nothing
             End Try
@@ -631,6 +636,7 @@ Public Class MSDEManager
             Err.Raise(Err.Number, "MSDEManager", Err.Description)
         Finally
             'Tidyup
+            If Not (drsList Is Nothing) Then drsList.Close()
             conADOCommand = Nothing
             drsList = Nothing
         End Try
@@ -639,15 +645,32 @@ Public Class MSDEManager
     Public Sub AddLoginToDatabaseRole(ByVal DatabaseName As String, _
                                         ByVal RoleName As String, _
                                         ByVal Login As String)
-        ' The login is granted access to DatabaseName before it is added to the role.
-        ExecuteScalarCommand( _
-            "EXEC sp_grantdbaccess @loginame = " & SQLStr(Login), DatabaseName)
-        ' The empty database argument depends on the previous call having already switched the
-        ' connection to DatabaseName. Both calls must stay in this order, and the user has to
-        ' exist in the database before it can become a role member.
+        ' The login is granted access to DatabaseName before it is added to the role, unless it is
+        ' already a user there.
+        Dim conADOCommand As New SqlCommand
+        Dim objUser As Object
+        Try
+            conADOCommand.Connection = mconADO
+            conADOCommand.CommandText = "SELECT su.Name FROM " & SQLName(DatabaseName) _
+                & "..sysusers AS su WHERE su.Name = @Login"
+            conADOCommand.Parameters.AddWithValue("@Login", Login)
+            objUser = conADOCommand.ExecuteScalar()
+        Catch
+            mintLastErrorNumber = Err.Number
+            mstrLastErrorDescription = Err.Description
+            Err.Raise(Err.Number, "MSDEManager", Err.Description)
+        Finally
+            'Tidyup
+            conADOCommand = Nothing
+        End Try
+        If objUser Is Nothing Then
+            ExecuteScalarCommand( _
+                "EXEC sp_grantdbaccess @loginame = " & SQLStr(Login), DatabaseName)
+        End If
+        ' The user has to exist in the database before it can become a role member.
         ExecuteScalarCommand( _
             "EXEC sp_addrolemember @membername = " & SQLStr(Login) _
-                & ",@rolename = " & SQLStr(RoleName), "")
+                & ",@rolename = " & SQLStr(RoleName), DatabaseName)
     End Sub
 
     Public Sub DropLoginFromDatabaseRole(ByVal DatabaseName As String, _
@@ -800,6 +823,7 @@ Public Class MSDEManager
             Err.Raise(Err.Number, "MSDEManager", Err.Description)
         Finally
             'Tidyup
+            If Not (drsRetrieve Is Nothing) Then drsRetrieve.Close()
             conADOCommand = Nothing
             drsRetrieve = Nothing
         End Try

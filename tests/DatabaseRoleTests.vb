@@ -42,7 +42,7 @@ Public Class DatabaseRoleTests
         Assert.Equal("db_datareader", mgrSa.ListDatabaseRoles("msdb", "joe"))
         mgrSa.DropLoginFromDatabaseRole("msdb", "db_datareader", "joe")
         Assert.Equal("", mgrSa.ListDatabaseRoles("msdb", "joe"))
-        AssertRaised(Sub() mgrSa.AddLoginToDatabaseRole("msdb", "db_datawriter", "joe"))
-        Assert.StartsWith("User or role 'joe' already exists in the current database.", mgrSa.LastErrorDescription)
+        mgrSa.AddLoginToDatabaseRole("msdb", "db_datawriter", "joe")
+        Assert.Equal("db_datawriter", mgrSa.ListDatabaseRoles("msdb", "joe"))
     End Sub
 End Class

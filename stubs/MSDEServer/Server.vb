@@ -36,7 +36,8 @@ Public Class Server
 End Class
 
 ''' <summary>
-''' One client connection: PRELOGIN, LOGIN7, then SQL batches, each answered from the catalog.
+''' One client connection: PRELOGIN, LOGIN7, then SQL batches and sp_executesql calls, each answered
+''' from the catalog.
 ''' </summary>
 Public Class Session
     Public Database As String = "master"
@@ -69,6 +70,8 @@ Public Class Session
                         Dim intHeaders As Integer = BitConverter.ToInt32(bytMessage, 0)
                         RunBatch(Encoding.Unicode.GetString(bytMessage, intHeaders, _
                             bytMessage.Length - intHeaders), wrtReply)
+                    Case 3 'RPC: sp_executesql
+                        RunBatch(RpcStatement(bytMessage), wrtReply)
                     Case 6 'Attention
                         WriteDone(wrtReply, &H20, 0)
                 End Select
@@ -99,6 +102,7 @@ Public Class Session
             Return False
         End If
         WriteEnvChange(Reply, "master", "")
+        Reply.Write(New Byte() {&HE3, 8, 0, 7, 5, 9, 4, &HD0, 0, &H34, 0}) 'ENVCHANGE: the default collation
         Reply.Write(CByte(&HAD))
         Reply.Write(CShort(10 + 2 * "MSDEServer".Length))
         Reply.Write(New Byte() {1, &H74, 0, 0, 4})
@@ -141,6 +145,27 @@ Public Class Session
             WriteDone(Reply, 2, 0)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' An sp_executesql call's NVARCHAR parameters are the statement, its declarations and the values.
+    ''' Each @name in the statement is given its value as a string literal: @Login and jo'e give 'jo''e'.
+    ''' </summary>
+    Private Shared Function RpcStatement(ByVal Message() As Byte) As String
+        Dim rdrMessage As New BinaryReader(New MemoryStream(Message), Encoding.Unicode)
+        ' ALL_HEADERS, the procedure's id (FFFF 0A00) and the option flags
+        rdrMessage.ReadBytes(rdrMessage.ReadInt32() + 2)
+        Dim dicValues As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Dim lstValues As New List(Of String)
+        Do While rdrMessage.BaseStream.Position < Message.Length
+            Dim strName As String = New String(rdrMessage.ReadChars(rdrMessage.ReadByte()))
+            ' status, type, maximum length and collation
+            rdrMessage.ReadBytes(9)
+            lstValues.Add(New String(rdrMessage.ReadChars(rdrMessage.ReadUInt16() \ 2)))
+            dicValues(strName) = "'" & lstValues.Last().Replace("'", "''") & "'"
+        Loop
+        Return Regex.Replace(lstValues(0), "'([^']|'')*'|\[([^\]]|\]\])*\]|@\w+", _
+            Function(m) If(m.Value.StartsWith("@"), dicValues(m.Value), m.Value))
+    End Function
 
     Private Shared Function LoginField(ByVal Message() As Byte, ByVal At As Integer) As String
         Return Encoding.Unicode.GetString(Message, BitConverter.ToUInt16(Message, At), _
