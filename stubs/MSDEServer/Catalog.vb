@@ -8,6 +8,8 @@ Public Class Catalog
     Private ReadOnly mdicServerRoles As New Dictionary(Of String, HashSet(Of String))(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly mdicDatabases As New Dictionary(Of String, Database)(StringComparer.OrdinalIgnoreCase)
     Private Shared ReadOnly SystemDatabases() As String = {"master", "model", "msdb", "tempdb"}
+    ' A statement's tokens: a quoted string, a bracketed name, <>, .., a word or @name, or any other character
+    Public Const TokenPattern As String = "'([^']|'')*'|\[([^\]]|\]\])*\]|<>|\.\.|[@\w\\]+|\S"
     ' Each procedure's parameters in their order
     Private Shared ReadOnly Parameters As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From { _
         {"sp_addlogin", "loginame passwd"}, {"sp_grantlogin", "loginame"}, {"sp_droplogin", "loginame"}, _
@@ -47,8 +49,8 @@ Public Class Catalog
     ''' A refusal is thrown as a SqlError.
     ''' </summary>
     Public Function Execute(ByVal Session As Session, ByVal Statement As String) As Table
-        Dim lstTokens As List(Of String) = (From m As Match In Regex.Matches(Statement, _
-            "'([^']|'')*'|\[([^\]]|\]\])*\]|<>|\.\.|[@\w\\]+|\S") Select m.Value).ToList()
+        Dim lstTokens As List(Of String) = (From m As Match In Regex.Matches(Statement, TokenPattern) _
+            Select m.Value).ToList()
         Dim strVerb As String = Word(lstTokens, 0) & If(Word(lstTokens, 1) = "database", " database", "")
         If strVerb = "waitfor" Then
             Threading.Thread.Sleep(TimeSpan.Parse(Value(lstTokens(2))))

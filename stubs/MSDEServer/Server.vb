@@ -163,7 +163,7 @@ Public Class Session
             lstValues.Add(New String(rdrMessage.ReadChars(rdrMessage.ReadUInt16() \ 2)))
             dicValues(strName) = "'" & lstValues.Last().Replace("'", "''") & "'"
         Loop
-        Return Regex.Replace(lstValues(0), "'([^']|'')*'|\[([^\]]|\]\])*\]|@\w+", _
+        Return Regex.Replace(lstValues(0), Catalog.TokenPattern, _
             Function(m) If(m.Value.StartsWith("@"), dicValues(m.Value), m.Value))
     End Function
 
