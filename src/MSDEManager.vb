@@ -463,13 +463,13 @@ Public Class MSDEManager
 
         strCommand = "CREATE DATABASE " & SQLName(DatabaseName)
         strCommand &= " ON ( NAME = " & SQLName(DBLogicalName)
-        strCommand &= ",FILENAME = " & SQLStr((DBPhysicalName))
+        strCommand &= ",FILENAME = " & SQLStr(DBPhysicalName)
         ' The sizes are whole megabytes. Each default is 1 MB initial size and 1 MB growth.
         strCommand &= ",SIZE = " & DBInitialSizeMB & " MB"
         strCommand &= ",FILEGROWTH = " & DBAutoGrowMB & " MB"
         strCommand &= " ) LOG ON ( "
         strCommand &= " NAME = " & SQLName(LogLogicalName)
-        strCommand &= ",FILENAME = " & SQLStr((LogPhysicalName))
+        strCommand &= ",FILENAME = " & SQLStr(LogPhysicalName)
         strCommand &= ",SIZE = " & LogInitialSizeMB & " MB"
         strCommand &= ",FILEGROWTH = " & LogAutoGrowMB & " MB"
         strCommand &= " )"
