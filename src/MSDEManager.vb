@@ -597,10 +597,10 @@ Public Class MSDEManager
                                 ByVal RoleName As String)
         Dim conADOCommand As SqlCommand
         Dim drsList As SqlDataReader
-        Dim strRoles As String
+        Dim strMembers As String
         Dim strResults() As String
         Dim intSub As Integer
-        strRoles = ""
+        strMembers = ""
         Try
             conADOCommand = New SqlCommand
             conADOCommand.Connection = mconADO
@@ -612,14 +612,14 @@ Public Class MSDEManager
             ' runs. By default a connection allows only one open data reader, so a command cannot
             ' run while this one is still reading.
             While drsList.Read()
-                If strRoles <> "" Then
-                    strRoles &= vbTab
+                If strMembers <> "" Then
+                    strMembers &= vbTab
                 End If
-                strRoles &= drsList.Item("MemberName").ToString()
+                strMembers &= drsList.Item("MemberName").ToString()
             End While
             drsList.Close()
-            If strRoles <> "" Then
-                strResults = Split(strRoles, vbTab)
+            If strMembers <> "" Then
+                strResults = Split(strMembers, vbTab)
                 For intSub = LBound(strResults) To UBound(strResults)
                     ExecuteScalarCommand( _
                         "EXEC sp_droprolemember @rolename = " & SQLStr(RoleName) _
